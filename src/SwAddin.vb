@@ -108,7 +108,7 @@ Imports Microsoft.Win32
 
     Private addinID As Integer
 
-    Private openDocs As Hashtable
+    Private openDocs As New Hashtable
 
     Private SwEventPtr As SldWorks
 
@@ -245,6 +245,7 @@ Imports Microsoft.Win32
         If MTimeCheck.LicCheck(True) = False Then
             Return False
         End If
+        AttachEventHandlers()
         ' Add the main add-in menu into the SOLIDWORKS Tools menu
         '   Tools menu item
         iSwApp.AddMenuItem3(CType(swDocumentTypes_e.swDocNONE, Integer), addinID, "ＤＳＭ作成@ﾕｰﾃｨﾘﾃｨ", 0, _
@@ -330,6 +331,12 @@ Imports Microsoft.Win32
         Return True
 
     End Function
+
+    Sub AttachSWEvents()
+        AddHandler iSwApp.ActiveDocChangeNotify, AddressOf SldWorks_ActiveDocChangeNotify
+        AddHandler iSwApp.DocumentLoadNotify2, AddressOf SldWorks_DocumentLoadNotify
+        AddHandler iSwApp.FileNewNotify2, AddressOf SldWorks_FileNewNotify2
+    End Sub
 
     Public Sub AttachEventHandlers()
         AttachSWEvents()
