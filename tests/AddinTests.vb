@@ -32,6 +32,10 @@ Public Class AddinTests
         Return texts.ToArray()
     End Function
 
+    Private Shared Function NewFolder() As String
+        Return IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())).FullName
+    End Function
+
     Private Shared Sub ExpireLockTime()
         Registry.CurrentUser.CreateSubKey(KitKey).SetValue("05", Format(Now.AddDays(-1), "yyyy'/'MM'/'dd HH':'mm':'ss"))
     End Sub
@@ -75,7 +79,7 @@ Public Class AddinTests
     <Fact>
     Public Sub DisconnectRemovesTheLicenceItemsUnlessTheKitIsInstalled()
         Boxes(Sub() addin.ConnectToSW(sw, 1))
-        Dim kitDir As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())).FullName
+        Dim kitDir As String = NewFolder()
         Registry.CurrentUser.CreateSubKey(KitKey).SetValue("06", kitDir)
         For Each kitFound As Boolean In {False, True}
             If kitFound Then IO.File.WriteAllText(IO.Path.Combine(kitDir, "PririmexSWCKit.dll"), "")
@@ -127,7 +131,7 @@ Public Class AddinTests
     Public Sub DsmMarksTheMatedTopLevelComponents()
         DSM.swApplication = sw
         Assert.Equal({"保存済みのアセンブリを開いてから実行してください。"}, Boxes(AddressOf DSM.DSMSAK))
-        Dim dir As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())).FullName
+        Dim dir As String = NewFolder()
         Dim asm As New AssemblyDoc With {.PathName = IO.Path.Combine(dir, "Asm.SLDASM")}
         Dim a As New Component2 With {.Name2 = "A"}, b As New Component2 With {.Name2 = "B"}, c As New Component2 With {.Name2 = "C"}
         asm.Components.AddRange({a, b, c})
