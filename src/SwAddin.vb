@@ -82,10 +82,12 @@ Imports Microsoft.Win32
         addinKey.SetValue(Nothing, 0)
         addinKey.SetValue("Description", swAttr.Description)
         addinKey.SetValue("Title", swAttr.Title)
+        addinKey.Close()
 
         keyName = "Software\SolidWorks\AddInsStartup\{" + t.GUID.ToString() + "}"
         addinKey = hkcu.CreateSubKey(keyName)
         addinKey.SetValue(Nothing, swAttr.LoadAtStartup, RegistryValueKind.DWord)
+        addinKey.Close()
     End Sub
 
     <ComUnregisterFunction()> _
@@ -206,6 +208,7 @@ Imports Microsoft.Win32
                 kion2 = CDate(Format(My.Computer.Clock.LocalTime, "yyyy'/'MM'/'dd HH':'mm':'ss")) - timedata1
 
                 If kion2.TotalSeconds >= 0.5 And kion2.TotalSeconds <= 30 Then
+                    settei2.Close()
                     ConnectToSW = False
                     Exit Function
                 End If
@@ -229,11 +232,13 @@ Imports Microsoft.Win32
                 ' Storing the time of this notice is what lets a refusal within the next 30
                 ' seconds skip the message box.
                 settei2.SetValue("99", Format(My.Computer.Clock.LocalTime, "yyyy'/'MM'/'dd HH':'mm':'ss"))
+                settei2.Close()
             Else
                 Dim settei3 As Microsoft.Win32.RegistryKey
 
                 settei3 = Registry.CurrentUser.CreateSubKey("Software\CKIT\BTKIT0010100SWCK2010")
                 settei3.SetValue("99", Format(My.Computer.Clock.LocalTime, "yyyy'/'MM'/'dd HH':'mm':'ss"))
+                settei3.Close()
             End If
 
             ConnectToSW = False
@@ -296,6 +301,7 @@ Imports Microsoft.Win32
                 g_AddinMenuSW = 0
             End If
         End If
+        settei.Close()
         '2012.11.27　ライセンス返却対応に伴い追加 　End
 
         Return True
@@ -314,6 +320,7 @@ Imports Microsoft.Win32
             Dim settei As Microsoft.Win32.RegistryKey
             settei = Registry.CurrentUser.OpenSubKey("Software\CKIT\BTKIT0010100SWCK2010", True)
             kit_path = settei.GetValue("06", "")
+            settei.Close()
             '2016.11.16　AddInのキット本体の有無の条件を追加 　Start
             If kit_path <> "" Then
                 ' If the kit DLL appeared since connect, the items are left for it and ownership

@@ -63,7 +63,7 @@ Public Class AddinTests
         Assert.Equal({"現在、使用中のツールはSolidWorks2024対応版です。" & vbCr & vbCr & "未対応バージョンのため、組込を中止します。"},
                      Boxes(Sub() loaded = addin.ConnectToSW(New SldWorks("29.0.0"), 1)))
         Assert.False(loaded)
-        key.SetValue("99", Format(Now.AddSeconds(-12), "yyyy'/'MM'/'dd HH':'mm':'ss"))
+        Registry.CurrentUser.OpenSubKey(KitKey, True).SetValue("99", Format(Now.AddSeconds(-12), "yyyy'/'MM'/'dd HH':'mm':'ss"))
         Assert.Empty(Boxes(Sub() loaded = addin.ConnectToSW(New SldWorks("29.0.0"), 1)))
         Assert.False(loaded)
     End Sub
