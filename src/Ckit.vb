@@ -14,7 +14,7 @@ Public Module Ckit
         Dim lock As String = MTimeCheck.LockTime()
         If lock = "" Then
             MsgBox("ライセンスを保有していません。", MsgBoxStyle.Exclamation, "ＣＡＤ便利ツール")
-        ElseIf My.Computer.Clock.LocalTime > CDate(lock) Then
+        ElseIf Not MTimeCheck.LicCheck(False) Then
             MsgBox("ライセンスの期限が切れています。" & vbCr & "ロックタイム：" & lock, MsgBoxStyle.Exclamation, "ＣＡＤ便利ツール")
         Else
             MsgBox("残期間：" & (CDate(lock) - My.Computer.Clock.LocalTime).Days & "日" & vbCr & "ロックタイム：" & lock, MsgBoxStyle.Information, "ＣＡＤ便利ツール")
