@@ -200,33 +200,33 @@ Imports Microsoft.Win32
 
                 timedata1 = timedata
 
-                Dim kion2 As TimeSpan
+                Dim elapsed As TimeSpan
 
                 ' Both times are cut to whole seconds. For example, a notice at 10:00:00 and
                 ' another load at 10:00:12 gives 12 s. That falls in the window, so the second
                 ' refusal is silent.
-                kion2 = CDate(Format(My.Computer.Clock.LocalTime, "yyyy'/'MM'/'dd HH':'mm':'ss")) - timedata1
+                elapsed = CDate(Format(My.Computer.Clock.LocalTime, "yyyy'/'MM'/'dd HH':'mm':'ss")) - timedata1
 
-                If kion2.TotalSeconds >= 0.5 And kion2.TotalSeconds <= 30 Then
+                If elapsed.TotalSeconds >= 0.5 And elapsed.TotalSeconds <= 30 Then
                     settei2.Close()
                     ConnectToSW = False
                     Exit Function
                 End If
             End If
 
-            Dim msgstr3 As String
+            Dim msgstr As String
 
-            msgstr3 = "現在、使用中のツールはSolidWorks2024対応版です。" &
+            msgstr = "現在、使用中のツールはSolidWorks2024対応版です。" &
                       vbCr & vbCr
             ' Version 33 gets its own wording. Every other unsupported version gets the generic
             ' one.
             If sw_ver = 33 Then
-                msgstr3 &= "SolidWorks2025は、未対応バージョンのため、組込を中止します。"
+                msgstr &= "SolidWorks2025は、未対応バージョンのため、組込を中止します。"
             Else
-                msgstr3 &= "未対応バージョンのため、組込を中止します。"
+                msgstr &= "未対応バージョンのため、組込を中止します。"
             End If
 
-            MsgBox(msgstr3, MsgBoxStyle.Exclamation, "ＣＡＤ便利ツール")
+            MsgBox(msgstr, MsgBoxStyle.Exclamation, "ＣＡＤ便利ツール")
 
             If settei2 IsNot Nothing Then
                 ' Storing the time of this notice is what lets a refusal within the next 30
@@ -269,14 +269,14 @@ Imports Microsoft.Win32
         End If
         ' 1 means this add-in owns the two licence menu items and must remove them on disconnect.
         g_AddinMenuSW = 1
-        Dim UbSbc As Integer
-        UbSbc = iSwApp.Frame().GetSubMenuCount(swDocumentTypes_e.swDocNONE, "ｺﾚｸｼｮﾝｷｯﾄ")
+        Dim subMenuCount As Integer
+        subMenuCount = iSwApp.Frame().GetSubMenuCount(swDocumentTypes_e.swDocNONE, "ｺﾚｸｼｮﾝｷｯﾄ")
         ' If the licence-return item already exists in the submenu, something else added it.
         ' Adding it again would duplicate it.
-        If UbSbc > 0 Then
+        If subMenuCount > 0 Then
             Dim sbnm As Object
             sbnm = iSwApp.Frame().GetSubMenus(swDocumentTypes_e.swDocNONE, "ｺﾚｸｼｮﾝｷｯﾄ")
-            For ii As Integer = 0 To UbSbc - 1
+            For ii As Integer = 0 To subMenuCount - 1
                 If sbnm(ii) = "ライセンス返却" Then
                     g_AddinMenuSW = 0
                     Exit For
@@ -399,10 +399,10 @@ Imports Microsoft.Win32
     Public Sub CreateCube()
         Dim swModel As ModelDoc2
         Dim swFeatMgr As FeatureManager
-        Dim strSaveName As String
+        Dim strTemplateName As String
 
-        strSaveName = iSwApp.GetUserPreferenceStringValue(swUserPreferenceStringValue_e.swDefaultTemplatePart)
-        swModel = iSwApp.NewDocument(strSaveName, 9, 0, 0)
+        strTemplateName = iSwApp.GetUserPreferenceStringValue(swUserPreferenceStringValue_e.swDefaultTemplatePart)
+        swModel = iSwApp.NewDocument(strTemplateName, 9, 0, 0)
 
         swModel.InsertSketch2(True)
 
