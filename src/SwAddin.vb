@@ -175,11 +175,10 @@ Imports Microsoft.Win32
         ' kept for the whole session.
         addinID = Cookie
 
-        Dim timedata1 As Date
-        Dim timedata As String
+        Dim timedata As Date
 
 
-        timedata1 = "2010/03/01"
+        timedata = "2010/03/01"
         '-- SWGCフォームを開くイベント追加.
         iSwApp.SetAddinCallbackInfo(0, Me, addinID)
 
@@ -198,14 +197,12 @@ Imports Microsoft.Win32
                 ' 0.5 s, so the notice is shown.
                 timedata = settei2.GetValue("99", Format(My.Computer.Clock.LocalTime, "yyyy'/'MM'/'dd HH':'mm':'ss"))
 
-                timedata1 = timedata
-
                 Dim elapsed As TimeSpan
 
                 ' Both times are cut to whole seconds. For example, a notice at 10:00:00 and
                 ' another load at 10:00:12 gives 12 s. That falls in the window, so the second
                 ' refusal is silent.
-                elapsed = CDate(Format(My.Computer.Clock.LocalTime, "yyyy'/'MM'/'dd HH':'mm':'ss")) - timedata1
+                elapsed = CDate(Format(My.Computer.Clock.LocalTime, "yyyy'/'MM'/'dd HH':'mm':'ss")) - timedata
 
                 If elapsed.TotalSeconds >= 0.5 And elapsed.TotalSeconds <= 30 Then
                     settei2.Close()
