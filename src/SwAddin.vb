@@ -250,7 +250,7 @@ Imports Microsoft.Win32
         AttachEventHandlers()
         ' Add the main add-in menu into the SOLIDWORKS Tools menu
         '   Tools menu item
-        iSwApp.AddMenuItem3(CType(swDocumentTypes_e.swDocNONE, Integer), addinID, "ＤＳＭ作成@ﾕｰﾃｨﾘﾃｨ", 0, _
+        iSwApp.AddMenuItem3(swDocumentTypes_e.swDocNONE, addinID, "ＤＳＭ作成@ﾕｰﾃｨﾘﾃｨ", 0, _
                             "PririmexDSM", "", "ＤＳＭ作成", "")
         '2012.11.27　ライセンス返却対応に伴い追加 　Start
         Dim settei As Microsoft.Win32.RegistryKey
@@ -285,14 +285,14 @@ Imports Microsoft.Win32
             ' The items are added only when value "06" is empty or PririmexSWCKit.dll is missing
             ' there. Otherwise the kit provides them.
             If kit_path = "" Then
-                iSwApp.AddMenuItem3(CType(swDocumentTypes_e.swDocNONE, Integer), addinID, "ライセンス返却@ｺﾚｸｼｮﾝｷｯﾄ", -1, _
+                iSwApp.AddMenuItem3(swDocumentTypes_e.swDocNONE, addinID, "ライセンス返却@ｺﾚｸｼｮﾝｷｯﾄ", -1, _
                                                   "PririmexLHenkyaku", "", "コレクションキットツール", "")
-                iSwApp.AddMenuItem3(CType(swDocumentTypes_e.swDocNONE, Integer), addinID, "残期間表示@ｺﾚｸｼｮﾝｷｯﾄ", -1, _
+                iSwApp.AddMenuItem3(swDocumentTypes_e.swDocNONE, addinID, "残期間表示@ｺﾚｸｼｮﾝｷｯﾄ", -1, _
                                                   "PririmexLkcheck", "", "コレクションキットツール", "")
             ElseIf Dir(kit_path + "\PririmexSWCKit.dll") = "" Then
-                iSwApp.AddMenuItem3(CType(swDocumentTypes_e.swDocNONE, Integer), addinID, "ライセンス返却@ｺﾚｸｼｮﾝｷｯﾄ", -1, _
+                iSwApp.AddMenuItem3(swDocumentTypes_e.swDocNONE, addinID, "ライセンス返却@ｺﾚｸｼｮﾝｷｯﾄ", -1, _
                                                   "PririmexLHenkyaku", "", "コレクションキットツール", "")
-                iSwApp.AddMenuItem3(CType(swDocumentTypes_e.swDocNONE, Integer), addinID, "残期間表示@ｺﾚｸｼｮﾝｷｯﾄ", -1, _
+                iSwApp.AddMenuItem3(swDocumentTypes_e.swDocNONE, addinID, "残期間表示@ｺﾚｸｼｮﾝｷｯﾄ", -1, _
                                                   "PririmexLkcheck", "", "コレクションキットツール", "")
             Else
                 g_AddinMenuSW = 0
@@ -309,7 +309,7 @@ Imports Microsoft.Win32
 
         ' The DSM item is always added when the licence check passes, so it is removed
         ' unconditionally.
-        iSwApp.RemoveMenu(CType(swDocumentTypes_e.swDocNONE, Integer), "ＤＳＭ作成@ﾕｰﾃｨﾘﾃｨ", "")
+        iSwApp.RemoveMenu(swDocumentTypes_e.swDocNONE, "ＤＳＭ作成@ﾕｰﾃｨﾘﾃｨ", "")
 
         '2012.11.26　ライセンス返却対応に伴い追加 　Start
         Dim kit_path As String
@@ -328,8 +328,8 @@ Imports Microsoft.Win32
                 End If
             End If
             '2016.11.16　AddInのキット本体の有無の条件を追加 　End
-            iSwApp.RemoveMenu(CType(swDocumentTypes_e.swDocNONE, Integer), "ライセンス返却@ｺﾚｸｼｮﾝｷｯﾄ", "")
-            iSwApp.RemoveMenu(CType(swDocumentTypes_e.swDocNONE, Integer), "残期間表示@ｺﾚｸｼｮﾝｷｯﾄ", "")
+            iSwApp.RemoveMenu(swDocumentTypes_e.swDocNONE, "ライセンス返却@ｺﾚｸｼｮﾝｷｯﾄ", "")
+            iSwApp.RemoveMenu(swDocumentTypes_e.swDocNONE, "残期間表示@ｺﾚｸｼｮﾝｷｯﾄ", "")
         End If
         '2012.11.26　ライセンス返却対応に伴い追加 　End
         Return True
